@@ -22,11 +22,11 @@ Public Module XTextCodec
         Dim xChars As Char() = xString.ToCharArray
         For Index As Integer = 0 To xChars.Length - 1
             If xChars(Index) <> "+"c Then
-                resultBytes.Add(Convert.ToByte(xChars(Index)))
+                resultBytes.Add(System.Convert.ToByte(xChars(Index)))
             Else
                 ' A '+' without two following characters throws IndexOutOfRangeException.
                 Dim HexString As String = xChars(Index + 1) & xChars(Index + 2)
-                resultBytes.Add(Convert.ToByte(HexString, 16))
+                resultBytes.Add(System.Convert.ToByte(HexString, 16))
                 ' Skips the two hex digits, and the loop then adds one more, so the next pass
                 ' starts after them.
                 Index += 2
