@@ -192,7 +192,7 @@ Public Module Base32Codec
                                             sourceBytes(5 * I + 3),
                                             sourceBytes(5 * I + 4))
             Next
-            ' The tail starts right after the full groups, so counting back from _length lines up
+            ' The tail starts right after the full groups, so counting back from srcLen lines up
             ' with it. 12 bytes give 2 groups and a tail at indexes 10 and 11: 24 characters
             ' ending in "====".
             If additionalBytesCount = 4 Then '剩余1~4个字节，补充“=”号
