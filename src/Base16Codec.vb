@@ -54,7 +54,7 @@ Public Module Base16Codec
         Dim B16Bytes As Byte() = b16String.ToCharArray.Select(Function(C) _
                                                                   CByte(System.Array.IndexOf(_Base16Alphabet, C))).ToArray
         Dim ER As New List(Of Byte)
-        For J As Integer = 0 To CInt(B16Bytes.Count / 2) - 1
+        For J As Integer = 0 To B16Bytes.Count \ 2 - 1
             ER.Add(_Decode2B16Bytes(B16Bytes(2 * J + &H0), B16Bytes(2 * J + &H1)))
         Next
         Return ER.ToArray

@@ -116,10 +116,10 @@ Public Module Base32HexCodec
         End If
 
         '2、验证字符是否都在base32-hex编码表中
-        For Each _c As Char In b32HexString.ToCharArray()
+        For Each _c As Char In b32HexString.TrimEnd("="c).ToCharArray()
             ' The comparison is case-sensitive, so "a" fails even though "A" passes. An empty
             ' string returns True.
-            If _c <> "="c AndAlso Not _Base32HexAlphabet.Contains(_c) Then
+            If Not _Base32HexAlphabet.Contains(_c) Then
                 Return False
             End If
         Next

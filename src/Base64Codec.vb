@@ -61,9 +61,9 @@ Public Module Base64Codec
         End If
 
         '2、验证字符是否都在base64编码表中
-        For Each _c As Char In b64String.ToCharArray()
+        For Each _c As Char In b64String.TrimEnd("="c).ToCharArray()
             ' The lookup is case-sensitive. An empty string returns True.
-            If _c <> "="c AndAlso Not _Base64Alphabet.Contains(_c) Then
+            If Not _Base64Alphabet.Contains(_c) Then
                 Return False
             End If
         Next

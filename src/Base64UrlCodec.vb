@@ -60,9 +60,9 @@ Public Module Base64UrlCodec
         End If
 
         '2、验证字符是否都在base64url编码表中
-        For Each _c As Char In b64UrlString.ToCharArray()
+        For Each _c As Char In b64UrlString.TrimEnd("="c).ToCharArray()
             ' The check is case-sensitive and rejects "+" and "/". An empty string returns True.
-            If _c <> "="c AndAlso Not _Base64UrlAlphabet.Contains(_c) Then
+            If Not _Base64UrlAlphabet.Contains(_c) Then
                 Return False
             End If
         Next

@@ -47,6 +47,7 @@ Public Class CodecTests
         Assert.False(BaseXCodec.IsValid("AAAAA=A=", Codec.Base32))
         Assert.False(BaseXCodec.IsValid("my======", Codec.Base32))
         Assert.False(BaseXCodec.IsValid("CPNMUOW=", Codec.Base32Hex))
+        Assert.False(BaseXCodec.IsValid("CPNMUO=G", Codec.Base32Hex))
         Assert.False(BaseXCodec.IsValid("666f", Codec.Base16))
     End Sub
 
