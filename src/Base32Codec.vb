@@ -34,8 +34,6 @@ Public Module Base32Codec
     ''' followed by three zero bits, and one "=" fills the group to eight.
     ''' </summary>
     Private Function _Encode4BytesTo8Chars(ByVal b0 As Byte, ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte) As String
-        ' This follows the 5-byte layout up to the seventh character, which holds the last 2 bits
-        ' of b3 and 3 zero bits.
         Dim R As String() = {_Base32Alphabet(b0 >> &H3),
                              _Base32Alphabet(((b0 << &H5) >> &H3) Or (b1 >> &H6)),
                              _Base32Alphabet((b1 << &H2) >> &H3),
@@ -88,8 +86,6 @@ Public Module Base32Codec
     ''' &lt;&lt; 6 keeps only its low two bits.
     ''' </summary>
     Private Function _Decode8B32Bytes(ByVal b0 As Byte, ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte, ByVal b4 As Byte, ByVal b5 As Byte, ByVal b6 As Byte, ByVal b7 As Byte) As Byte()
-        ' Each argument is a table index from 0 to 31. The left shifts rely on Byte truncation to
-        ' drop bits already used by the previous byte; b1 << 6 keeps only the low 2 bits of b1.
         Dim R(4) As Byte
         R(0) = (b0 << 3) Or (b1 >> 2)
         R(1) = (b1 << 6) Or (b2 << 1) Or (b3 >> 4)
@@ -104,8 +100,6 @@ Public Module Base32Codec
     ''' Seven characters carry 35 bits; the low three bits of b6 are padding and are not used.
     ''' </summary>
     Private Function _Decode7B32Bytes(ByVal b0 As Byte, ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte, ByVal b4 As Byte, ByVal b5 As Byte, ByVal b6 As Byte) As Byte()
-        ' 7 characters hold 35 bits. The low 3 bits of b6 are the encoder's zero fill and are
-        ' dropped.
         Dim R(3) As Byte
         R(0) = (b0 << 3) Or (b1 >> 2)
         R(1) = (b1 << 6) Or (b2 << 1) Or (b3 >> 4)
@@ -119,7 +113,6 @@ Public Module Base32Codec
     ''' Five characters carry 25 bits; the low bit of b4 is padding.
     ''' </summary>
     Private Function _Decode5B32Bytes(ByVal b0 As Byte, ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte, ByVal b4 As Byte) As Byte()
-        ' 25 bits, so the low bit of b4 is dropped.
         Dim R(2) As Byte
         R(0) = (b0 << 3) Or (b1 >> 2)
         R(1) = (b1 << 6) Or (b2 << 1) Or (b3 >> 4)
@@ -132,7 +125,6 @@ Public Module Base32Codec
     ''' Four characters carry 20 bits; the low four bits of b3 are padding.
     ''' </summary>
     Private Function _Decode4B32Bytes(ByVal b0 As Byte, ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte) As Byte()
-        ' 20 bits, so the low 4 bits of b3 are dropped.
         Dim R(1) As Byte
         R(0) = (b0 << 3) Or (b1 >> 2)
         R(1) = (b1 << 6) Or (b2 << 1) Or (b3 >> 4)
@@ -144,7 +136,6 @@ Public Module Base32Codec
     ''' Two characters carry 10 bits; the low two bits of b1 are padding.
     ''' </summary>
     Private Function _Decode2B32Bytes(ByVal b0 As Byte, ByVal b1 As Byte) As Byte
-        ' 10 bits, so the low 2 bits of b1 are dropped.
         Return ((b0 << 3) Or (b1 >> 2))
     End Function
 #End Region
@@ -173,7 +164,6 @@ Public Module Base32Codec
     '编码，返回base32编码的字符串
     Public Function Encode(ByVal sourceBytes As Byte()) As String
         ' Empty or missing input returns Nothing.
-        ' Both Nothing and an empty array return Nothing, not an empty string.
         If sourceBytes IsNot Nothing AndAlso sourceBytes.Count > 0 Then
             Dim ER As String = ""
             Dim srcLen As Integer = sourceBytes.Count '原字节数组长度
@@ -181,7 +171,6 @@ Public Module Base32Codec
             ' example, 12 bytes give two full groups plus one group for the last 2 bytes, 24
             ' characters.
             Dim additionalBytesCount As Integer = srcLen Mod 5 '字节数组不是5的倍数，最后剩余字节数
-            ' srcLen - additionalBytesCount is a multiple of 5, so the division is exact.
             ' The numerator is a whole multiple of 5, so the Double from "/" is exact and
             ' converting it to Integer does not round.
             Dim parts As Integer = ((srcLen - additionalBytesCount) / 5) '字节数组中5字节的完整组合数量
@@ -225,8 +214,6 @@ Public Module Base32Codec
         ' Padding is removed before mapping. Any other character outside the alphabet gives
         ' IndexOf -1, which CByte rejects with an OverflowException.
         Dim Equal_Chars As String = b32String.TrimEnd("=")
-        ' Every character left must be in the table. IndexOf gives -1 for any other character, and
-        ' -1 is outside the Byte range of CByte.
         Dim B32Bytes As Byte() = Equal_Chars.ToCharArray.Select(Function(C) _
                                                                     CByte(System.Array.IndexOf(_Base32Alphabet, C))).ToArray
         Dim srcLen As Integer = B32Bytes.Count '字符数
@@ -243,7 +230,6 @@ Public Module Base32Codec
                                          B32Bytes(8 * J + &H4), B32Bytes(8 * J + &H5), B32Bytes(8 * J + &H6), B32Bytes(8 * J + &H7)))
         Next
 
-        ' A leftover of 1, 3 or 6 characters matches no branch and adds no bytes.
         If additionalBytesCount = 7 Then '剩余7、5、4或2个字符
             ER.AddRange(_Decode7B32Bytes(B32Bytes(srcLen - 7), B32Bytes(srcLen - 6), B32Bytes(srcLen - 5),
                                          B32Bytes(srcLen - 4), B32Bytes(srcLen - 3), B32Bytes(srcLen - 2),
