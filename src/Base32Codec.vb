@@ -213,8 +213,8 @@ Public Module Base32Codec
         ' alike. Nothing fails here.
         ' Padding is removed before mapping. Any other character outside the alphabet gives
         ' IndexOf -1, which CByte rejects with an OverflowException.
-        Dim Equal_Chars As String = b32String.TrimEnd("=")
-        Dim B32Bytes As Byte() = Equal_Chars.ToCharArray.Select(Function(C) _
+        Dim input As String = b32String.TrimEnd("=")
+        Dim B32Bytes As Byte() = input.ToCharArray.Select(Function(C) _
                                                                     CByte(System.Array.IndexOf(_Base32Alphabet, C))).ToArray
         Dim srcLen As Integer = B32Bytes.Count '字符数
         ' Only leftovers of 7, 5, 4 or 2 characters, the lengths a padded group leaves, add bytes;
