@@ -32,11 +32,11 @@ Public Module Base16Codec
     Public Function Encode(ByVal sourceBytes As Byte()) As String
         ' Empty or missing input yields Nothing, not an empty string.
         If sourceBytes IsNot Nothing AndAlso sourceBytes.Count > 0 Then
-            Dim ER As String = ""
+            Dim result As String = ""
             For I As Integer = 0 To sourceBytes.Count - 1
-                ER &= _Encode1ByteTo2chars(sourceBytes(I))
+                result &= _Encode1ByteTo2chars(sourceBytes(I))
             Next
-            Return ER
+            Return result
         Else
             Return Nothing
         End If
@@ -53,11 +53,11 @@ Public Module Base16Codec
         ' OverflowException.
         Dim B16Bytes As Byte() = b16String.ToCharArray.Select(Function(C) _
                                                                   CByte(System.Array.IndexOf(_Base16Alphabet, C))).ToArray
-        Dim ER As New List(Of Byte)
+        Dim resultBytes As New List(Of Byte)
         For J As Integer = 0 To B16Bytes.Count \ 2 - 1
-            ER.Add(_Decode2B16Bytes(B16Bytes(2 * J + &H0), B16Bytes(2 * J + &H1)))
+            resultBytes.Add(_Decode2B16Bytes(B16Bytes(2 * J + &H0), B16Bytes(2 * J + &H1)))
         Next
-        Return ER.ToArray
+        Return resultBytes.ToArray
     End Function
 
     Public Function Decode(ByVal b16String As String, ByVal resultEncoding As Text.Encoding) As String

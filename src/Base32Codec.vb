@@ -165,7 +165,7 @@ Public Module Base32Codec
     Public Function Encode(ByVal sourceBytes As Byte()) As String
         ' Empty or missing input returns Nothing.
         If sourceBytes IsNot Nothing AndAlso sourceBytes.Count > 0 Then
-            Dim ER As String = ""
+            Dim result As String = ""
             Dim srcLen As Integer = sourceBytes.Count '原字节数组长度
             ' A leftover of 1 to 4 bytes becomes one final padded group of eight characters. For
             ' example, 12 bytes give two full groups plus one group for the last 2 bytes, 24
@@ -175,25 +175,25 @@ Public Module Base32Codec
             ' converting it to Integer does not round.
             Dim parts As Integer = ((srcLen - additionalBytesCount) / 5) '字节数组中5字节的完整组合数量
             For I As Integer = 0 To parts - 1 '每5个字节一组
-                ER &= _Encode5BytesTo8Chars(sourceBytes(5 * I + 0),
-                                            sourceBytes(5 * I + 1),
-                                            sourceBytes(5 * I + 2),
-                                            sourceBytes(5 * I + 3),
-                                            sourceBytes(5 * I + 4))
+                result &= _Encode5BytesTo8Chars(sourceBytes(5 * I + 0),
+                                                sourceBytes(5 * I + 1),
+                                                sourceBytes(5 * I + 2),
+                                                sourceBytes(5 * I + 3),
+                                                sourceBytes(5 * I + 4))
             Next
             ' The tail starts right after the full groups, so counting back from srcLen lines up
             ' with it. 12 bytes give 2 groups and a tail at indexes 10 and 11: 24 characters
             ' ending in "====".
             If additionalBytesCount = 4 Then '剩余1~4个字节，补充“=”号
-                ER &= _Encode4BytesTo8Chars(sourceBytes(srcLen - 4), sourceBytes(srcLen - 3), sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
+                result &= _Encode4BytesTo8Chars(sourceBytes(srcLen - 4), sourceBytes(srcLen - 3), sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
             ElseIf additionalBytesCount = 3 Then
-                ER &= _Encode3BytesTo8Chars(sourceBytes(srcLen - 3), sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
+                result &= _Encode3BytesTo8Chars(sourceBytes(srcLen - 3), sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
             ElseIf additionalBytesCount = 2 Then
-                ER &= _Encode2BytesTo8Chars(sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
+                result &= _Encode2BytesTo8Chars(sourceBytes(srcLen - 2), sourceBytes(srcLen - 1))
             ElseIf additionalBytesCount = 1 Then
-                ER &= _Encode1BytesTo8Chars(sourceBytes(srcLen - 1))
+                result &= _Encode1BytesTo8Chars(sourceBytes(srcLen - 1))
             End If
-            Return ER
+            Return result
         Else
             Return Nothing
         End If
@@ -224,26 +224,26 @@ Public Module Base32Codec
 
         ' The numerator is a whole multiple of 8, so the division is exact.
         Dim parts As Integer = ((srcLen - additionalBytesCount) / 8) '8个字符的完整组合数量
-        Dim ER As New List(Of Byte)
+        Dim resultBytes As New List(Of Byte)
         For J As Integer = 0 To parts - 1 '每8个字符一组
-            ER.AddRange(_Decode8B32Bytes(B32Bytes(8 * J + &H0), B32Bytes(8 * J + &H1), B32Bytes(8 * J + &H2), B32Bytes(8 * J + &H3),
-                                         B32Bytes(8 * J + &H4), B32Bytes(8 * J + &H5), B32Bytes(8 * J + &H6), B32Bytes(8 * J + &H7)))
+            resultBytes.AddRange(_Decode8B32Bytes(B32Bytes(8 * J + &H0), B32Bytes(8 * J + &H1), B32Bytes(8 * J + &H2), B32Bytes(8 * J + &H3),
+                                                  B32Bytes(8 * J + &H4), B32Bytes(8 * J + &H5), B32Bytes(8 * J + &H6), B32Bytes(8 * J + &H7)))
         Next
 
         If additionalBytesCount = 7 Then '剩余7、5、4或2个字符
-            ER.AddRange(_Decode7B32Bytes(B32Bytes(srcLen - 7), B32Bytes(srcLen - 6), B32Bytes(srcLen - 5),
-                                         B32Bytes(srcLen - 4), B32Bytes(srcLen - 3), B32Bytes(srcLen - 2),
-                                         B32Bytes(srcLen - 1)))
+            resultBytes.AddRange(_Decode7B32Bytes(B32Bytes(srcLen - 7), B32Bytes(srcLen - 6), B32Bytes(srcLen - 5),
+                                                  B32Bytes(srcLen - 4), B32Bytes(srcLen - 3), B32Bytes(srcLen - 2),
+                                                  B32Bytes(srcLen - 1)))
         ElseIf additionalBytesCount = 5 Then
-            ER.AddRange(_Decode5B32Bytes(B32Bytes(srcLen - 5), B32Bytes(srcLen - 4), B32Bytes(srcLen - 3),
-                                         B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
+            resultBytes.AddRange(_Decode5B32Bytes(B32Bytes(srcLen - 5), B32Bytes(srcLen - 4), B32Bytes(srcLen - 3),
+                                                  B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
         ElseIf additionalBytesCount = 4 Then
-            ER.AddRange(_Decode4B32Bytes(B32Bytes(srcLen - 4), B32Bytes(srcLen - 3),
-                                         B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
+            resultBytes.AddRange(_Decode4B32Bytes(B32Bytes(srcLen - 4), B32Bytes(srcLen - 3),
+                                                  B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
         ElseIf additionalBytesCount = 2 Then
-            ER.Add(_Decode2B32Bytes(B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
+            resultBytes.Add(_Decode2B32Bytes(B32Bytes(srcLen - 2), B32Bytes(srcLen - 1)))
         End If
-        Return ER.ToArray
+        Return resultBytes.ToArray
     End Function
 
     '解码，返回base32解码的字符串，需要输出编码格式,可用UTF8,Unicode,ASCII编码
